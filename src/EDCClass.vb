@@ -229,7 +229,7 @@ Public Class EDCClass
         WebInfo = ""
         Try
             Dim WC As New System.Net.WebClient
-            ' On failure WebInfo stays empty, so the size check below reports a length of 0.
+            ' On failure WebInfo stays empty, so nothing is saved and ErrorMsg keeps the cause.
             WebInfo = WC.DownloadString(WebRefTemp)
         Catch EInfoW
             _ErrorMsg = EInfoW.ToString
@@ -256,7 +256,7 @@ Public Class EDCClass
             Catch EInfoF
                 _ErrorMsg = EInfoF.ToString
             End Try
-        Else
+        ElseIf _ErrorMsg = "" Then
             _ErrorMsg = "Download size (" & WebInfo.Length.ToString & ") below minimum size."
         End If
 

@@ -113,7 +113,12 @@ Public Class EDCClassTests
             Dim EDC As New EDCClass(Url & Page, 15, False, False, Page & ".csv", Page & ".txt", 5, Date.Now)
             Run(EDC)
             Assert.False(File.Exists(Saves(0)) OrElse File.Exists(Saves(1)))
-            Assert.Equal("Download size (" & If(Page = "short", 5, 0) & ") below minimum size.", EDC.ErrorMsg)
+            If Page = "short" Then
+                Assert.Equal("Download size (5) below minimum size.", EDC.ErrorMsg)
+            Else
+                ' A failed download keeps its own error, not a size message.
+                Assert.Contains("(404)", EDC.ErrorMsg)
+            End If
             AssertNear(Date.Now.AddMinutes(15), EDC.NextTry)
             Assert.Equal(New Date, EDC.LastSuccess)
         Next
