@@ -160,8 +160,6 @@ Public Class EDCClass
     End Property
 
     Public Sub Execute()
-        Dim State1 As String
-        Dim State2 As String
         Dim newthread As Thread
 
         ' The Running flag stops a second download starting while one is in progress.
@@ -175,19 +173,9 @@ Public Class EDCClass
             Do Until newthread.ThreadState = Threading.ThreadState.Running OrElse newthread.ThreadState = Threading.ThreadState.Stopped
                 Application.DoEvents()
             Loop
-            State1 = newthread.ThreadState.ToString
             Do While newthread.ThreadState = System.Threading.ThreadState.Running
                 Application.DoEvents()
             Loop
-
-            State2 = newthread.ThreadState.ToString
-
-            Dim ThrdState As String
-            ThrdState = State2
-
-            Dim ThreadRef As String
-            ThreadRef = _WebRef
-
         End If
 
     End Sub
