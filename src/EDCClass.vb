@@ -249,7 +249,7 @@ Public Class EDCClass
         End If
 
         ' This is the default retry time. With UpdMin 15 at 10:00, the next try is 10:15.
-        _NextTry = Date.Now.AddMinutes(CDbl(_UpdMin))
+        _NextTry = Date.Now.AddMinutes(_UpdMin)
         If UsedSomethingThisInterval Then
             _LastSuccess = Date.Now
             _SuccessFname = FnameTemp
