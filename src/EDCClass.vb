@@ -280,7 +280,7 @@ Public Class EDCClass
     ''' digits, so month 3 becomes 03.
     ''' </summary>
     Private Function BuildFname() As String
-        Dim X As String
+        Dim Y As String
         Dim M As String
         Dim D As String
 
@@ -288,10 +288,10 @@ Public Class EDCClass
         If _PrefixDate < Date.Now.Date Then
             _PrefixDate = Date.Now.Date
         End If
-        X = _PrefixDate.Year.ToString
+        Y = _PrefixDate.Year.ToString
         M = _PrefixDate.Month.ToString("00")
         D = _PrefixDate.Day.ToString("00")
-        BuildFname = X & M & D
+        BuildFname = Y & M & D
 
         ' An empty FileName falls back to the suffix "-da.csv".
         If _FileName = "" Then
